@@ -183,8 +183,8 @@ Public Class Monitor
                 l_strStatus = CStr(l_drowproposal.Item(m_strStagingDBControlFieldName))
 
                 l_strFileName = CStr(GetFileName(l_strStagingFile))
-                l_strFullFileName = m_strDocumentStorePath & "\" & l_strFileName 'Path in the document store
-                l_strUploadFileName = m_strUploadPath & "\" & l_strFileName 'path in the upload location
+                l_strFullFileName = m_strDocumentStorePath & System.IO.Path.DirectorySeparatorChar & l_strFileName 'Path in the document store
+                l_strUploadFileName = m_strUploadPath & System.IO.Path.DirectorySeparatorChar & l_strFileName 'path in the upload location
 
                 'Check to see if file is in Internet docs 
                 If System.IO.File.Exists(l_strFullFileName) Then
@@ -197,6 +197,7 @@ Public Class Monitor
                         ' stamped.
                         If System.IO.File.Exists(l_strUploadFileName) Then
                             Try
+                                System.IO.File.Delete(l_strFullFileName)
                                 System.IO.File.Move(l_strUploadFileName, l_strFullFileName)
                                 EventLog.WriteEntry("The file " & l_strUploadFileName & " has been moved as the publish request date is after the file date in the document store. StagingDB record id:" & CStr(l_intFileID))
                             Catch ex As Exception
