@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.Configuration.Install
 Imports System.ServiceProcess
-Imports Xunit
 
 Public Class InstallerTests
 

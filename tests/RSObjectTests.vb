@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Xml
-Imports Xunit
 
 Public Class RSObjectTests
 

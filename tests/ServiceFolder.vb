@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' One run of the built service as the README starts it, under mono-service in a working folder of
 ''' its own: a copy of the service with its settings, the databases made from Schema.sql, the
