@@ -87,7 +87,7 @@ Public Class Monitor
         '
         'Timer1
         '
-        Me.Timer1.Enabled = True
+        Me.Timer1.Enabled = False
         '
         'Monitor
         '
@@ -175,12 +175,12 @@ Public Class Monitor
             EventLog.WriteEntry("There are " & CStr(m_intNumberOfRecords) & " in the staging database ")
             For Each l_drowproposal In m_dsetStagingDataSet.Tables(0).Rows
                 m_booUpdateStagingDB = False
-                ' CStr of a DBNull value throws. A null in any of these columns ends the whole
-                ' pass through the outer Catch.
+                ' CStr of a DBNull value throws, so a null file name or id ends the whole pass
+                ' through the outer Catch. A null status is read as empty text.
                 l_strStagingFile = CStr(l_drowproposal("displayfilename"))
                 l_intFileID = CInt(l_drowproposal("FileID"))
                 'Need to know if resubmitteed
-                l_strStatus = CStr(l_drowproposal.Item(m_strStagingDBControlFieldName))
+                l_strStatus = l_drowproposal.Item(m_strStagingDBControlFieldName).ToString
 
                 l_strFileName = CStr(GetFileName(l_strStagingFile))
                 l_strFullFileName = m_strDocumentStorePath & System.IO.Path.DirectorySeparatorChar & l_strFileName 'Path in the document store
@@ -212,10 +212,9 @@ Public Class Monitor
                         m_booUpdateStagingDB = True
                     End If
 
-                    ' The upload copy is removed whether or not it was moved above. After a
-                    ' successful move it is already gone, so this clears out an upload copy that
-                    ' was not needed.
-                    If System.IO.File.Exists(l_strUploadFileName) Then
+                    ' The upload copy is removed only when the store copy is at least as new, as it
+                    ' is not needed then. After a failed move it stays for the next pass.
+                    If m_booUpdateStagingDB AndAlso System.IO.File.Exists(l_strUploadFileName) Then
                         Try
                             System.IO.File.Delete(l_strUploadFileName)
                             EventLog.WriteEntry("The file " & l_strUploadFileName & " was deleted from the upload directory. Staging DB record ID:" & CStr(l_intFileID))
@@ -270,8 +269,7 @@ Public Class Monitor
                 End If
 
                 If m_booUpdateStagingDB Then
-                    ' The single quotes make the stamp a text literal in the update statement.
-                    l_strNewStatus = "'Last Checked: " & FormatDateTime(Now) & "'"
+                    l_strNewStatus = "Last Checked: " & FormatDateTime(Now)
                     l_strStagingDBControlFieldDefaultValue = "LastChecked"
                 Else
                     ' When the record could not be confirmed, its status is set back to the
@@ -283,16 +281,16 @@ Public Class Monitor
                 'Form the appropriate SQL string (depends on wether the staging DB status is critera ddefault, or last checked date)
                 If l_strCurrentStatus = l_strStagingDBControlFieldDefaultValue Then
                 Else
-                    ' This update runs only when the status differs from the target value.
-                    ' l_strNewStatus is dropped into the SQL as it stands, so the configured
-                    ' default value must already be a valid SQL literal.
-                    m_strSQL = "update publishtable set " & m_strStagingDBControlFieldName & "=" & l_strNewStatus & " where fileid = " & l_intFileID
+                    ' This update runs only when the status differs from the target value. The
+                    ' new status goes in as a parameter, so the configured default is a plain value.
+                    m_strSQL = "update publishtable set " & m_strStagingDBControlFieldName & "=? where fileid = " & l_intFileID
                     Try
                         Dim cmd As OleDbCommand
                         Dim iRows As Integer
                         cmd = l_cnnStagingDatabase.CreateCommand()
                         cmd.CommandText = m_strSQL
                         cmd.CommandType = CommandType.Text
+                        cmd.Parameters.Add(New OleDbParameter("@Status", l_strNewStatus))
 
                         ' The connection is opened just for this update and closed straight after.
                         ' Fill opened and closed it itself.
@@ -302,6 +300,7 @@ Public Class Monitor
                         iRows = cmd.ExecuteNonQuery()
                         cmd.Connection.Close()
                     Catch ex As Exception
+                        l_cnnStagingDatabase.Close()
                         EventLog.WriteEntry("Updating staging database error. StagingDB record id:" & CStr(l_intFileID) & ". SQL : " & m_strSQL & vbCrLf & " Error : " & ex.Message, EventLogEntryType.Error)
                     End Try
                 End If
@@ -312,21 +311,22 @@ Public Class Monitor
             EventLog.WriteEntry("Address SQL = " & m_strSQL)
             ' The address text is rebuilt for every row of the proposals table on every pass, even
             ' when no staging record was processed.
-            Dim l_cnnPlanNet As New OleDbConnection(m_strPlanNetDBConnectionString)
-            Dim l_cmdPlanNet As OleDbCommand = l_cnnPlanNet.CreateCommand
-            l_cmdPlanNet.Connection.ConnectionString = m_strPlanNetDBConnectionString
-            l_cmdPlanNet.CommandType = CommandType.Text
-            l_cmdPlanNet.CommandText = m_strSQL
-            l_cmdPlanNet.Connection.Open()
-            Dim l_datStart, l_datFinish As DateTime
-            l_datStart = Now
-            Dim l_intNumberOfAddressesUpdated As Integer = l_cmdPlanNet.ExecuteNonQuery
-            l_datFinish = Now
-            Dim l_lngEllapsedTime As Long
-            ' Whole seconds only, so a quick update reports 0.
-            l_lngEllapsedTime = DateDiff(DateInterval.Second, l_datStart, l_datFinish)
-            l_cmdPlanNet.Connection.Close()
-            EventLog.WriteEntry("Updated " & CStr(l_intNumberOfAddressesUpdated) & " address entries in " & CStr(l_lngEllapsedTime) & " seconds")
+            Using l_cnnPlanNet As New OleDbConnection(m_strPlanNetDBConnectionString)
+                Dim l_cmdPlanNet As OleDbCommand = l_cnnPlanNet.CreateCommand
+                l_cmdPlanNet.Connection.ConnectionString = m_strPlanNetDBConnectionString
+                l_cmdPlanNet.CommandType = CommandType.Text
+                l_cmdPlanNet.CommandText = m_strSQL
+                l_cmdPlanNet.Connection.Open()
+                Dim l_datStart, l_datFinish As DateTime
+                l_datStart = Now
+                Dim l_intNumberOfAddressesUpdated As Integer = l_cmdPlanNet.ExecuteNonQuery
+                l_datFinish = Now
+                Dim l_lngEllapsedTime As Long
+                ' Whole seconds only, so a quick update reports 0.
+                l_lngEllapsedTime = DateDiff(DateInterval.Second, l_datStart, l_datFinish)
+                l_cmdPlanNet.Connection.Close()
+                EventLog.WriteEntry("Updated " & CStr(l_intNumberOfAddressesUpdated) & " address entries in " & CStr(l_lngEllapsedTime) & " seconds")
+            End Using
 
 
         Catch ex As Exception

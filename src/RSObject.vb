@@ -225,6 +225,7 @@ Public Class RSObject
       Return objDoc
 
     Catch Ex As Exception
+      SetError(Ex.ToString)
       Return Nothing
     End Try
 

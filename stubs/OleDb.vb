@@ -9,6 +9,7 @@ Imports Mono.Data.Sqlite
 Namespace Global.System.Data.OleDb
 
   Public Class OleDbConnection
+    Implements IDisposable
 
     Private ReadOnly m_cnnSqlite As SqliteConnection
 
@@ -19,6 +20,14 @@ Namespace Global.System.Data.OleDb
     Public Function CreateCommand() As OleDbCommand
       Return New OleDbCommand("", m_cnnSqlite)
     End Function
+
+    Public Sub Close()
+      m_cnnSqlite.Close()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+      m_cnnSqlite.Dispose()
+    End Sub
 
   End Class
 

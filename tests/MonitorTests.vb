@@ -17,7 +17,8 @@ Public Class MonitorTests
                 "insert into publishtable values (2, 'C:\Docs\uploaded.pdf', '2000-01-01 00:00:00', '0');" &
                 "insert into publishtable values (3, 'C:\Docs\nowhere.pdf', '2000-01-01 00:00:00', '0');" &
                 "insert into publishtable values (4, 'C:\Docs\unknown.pdf', '2000-01-01 00:00:00', 'Last Checked: 01/01/2000');" &
-                "insert into publishtable values (5, 'C:\Docs\resubmitted.pdf', '2100-01-01 00:00:00', '0');")
+                "insert into publishtable values (5, 'C:\Docs\resubmitted.pdf', '2100-01-01 00:00:00', '0');" &
+                "insert into publishtable values (6, 'C:\Docs\notactioned.pdf', '2000-01-01 00:00:00', null);")
             l_objRun.Sql("PlanNet.mdf", "insert into proposals values ('\uploaded.pdf', '', '1 High Street', 'Sometown', 'AB1 2CD');" &
                 "insert into proposals values ('\nowhere.pdf', null, '2 Low Road', 'Othertown', 'EF3 4GH');")
             File.WriteAllText(l_objRun.FilePath("DocumentStore", "instore.pdf"), "store")
@@ -29,7 +30,7 @@ Public Class MonitorTests
             l_objRun.RunUntil(Function(entries) entries.Any(Function(e) e.Contains("address entries")))
 
             Dim l_strEntries() As String = l_objRun.Entries()
-            Assert.Equal("1|Last Checked: |2|Last Checked: |3|0|4|0|5|0", l_objRun.Sql("Staging.mdb", "select FileID, substr(status, 1, 14) from publishtable order by FileID").Replace(vbLf, "|"))
+            Assert.Equal("1|Last Checked: |2|Last Checked: |3|0|4|0|5|0|6|0", l_objRun.Sql("Staging.mdb", "select FileID, substr(status, 1, 14) from publishtable order by FileID").Replace(vbLf, "|"))
             Assert.False(File.Exists(l_objRun.FilePath("Upload", "instore.pdf")))
             Assert.Equal("upload", File.ReadAllText(l_objRun.FilePath("DocumentStore", "uploaded.pdf")))
             Assert.False(File.Exists(l_objRun.FilePath("Upload", "uploaded.pdf")))
