@@ -42,7 +42,7 @@ Public Class RSObject
 
     Try
       ' Create the Error log XMLDocument
-      Initialise(m_strERROR_LOF_FILE_NAME, v_strErrorLogDirectory, v_strApplicationName)
+      Initialise(m_strERROR_LOG_FILE_NAME, v_strErrorLogDirectory, v_strApplicationName)
     Catch Ex As Exception
       SetError(Ex.ToString)
     End Try
@@ -53,8 +53,8 @@ Public Class RSObject
 
 #Region " Constants"
 
-  Private Const m_strERROR_LOF_FILE_NAME_EXTENSION As String = ".Log"
-  Private Const m_strERROR_LOF_FILE_NAME As String = "Error"
+  Private Const m_strERROR_LOG_FILE_NAME_EXTENSION As String = ".Log"
+  Private Const m_strERROR_LOG_FILE_NAME As String = "Error"
 
   Private Const m_strNODE_ERROR As String = "Error"
   Private Const m_strNODE_INFO As String = "Info"
@@ -373,7 +373,7 @@ Public Class RSObject
   Public ReadOnly Property ErrorLogFileName() As String
     Get
       ' For example, the name "Error" gives "Error.Log".
-      Return ErrorLogName & m_strERROR_LOF_FILE_NAME_EXTENSION
+      Return ErrorLogName & m_strERROR_LOG_FILE_NAME_EXTENSION
     End Get
   End Property
 
