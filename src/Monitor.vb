@@ -286,7 +286,6 @@ Public Class Monitor
                     m_strSQL = "update publishtable set " & m_strStagingDBControlFieldName & "=? where fileid = " & l_intFileID
                     Try
                         Dim cmd As OleDbCommand
-                        Dim iRows As Integer
                         cmd = l_cnnStagingDatabase.CreateCommand()
                         cmd.CommandText = m_strSQL
                         cmd.CommandType = CommandType.Text
@@ -297,7 +296,7 @@ Public Class Monitor
                         If cmd.Connection.State <> ConnectionState.Open Then
                             cmd.Connection.Open()
                         End If
-                        iRows = cmd.ExecuteNonQuery()
+                        cmd.ExecuteNonQuery()
                         cmd.Connection.Close()
                     Catch ex As Exception
                         l_cnnStagingDatabase.Close()
