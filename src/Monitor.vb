@@ -107,7 +107,7 @@ Public Class Monitor
         Timer1.Interval = CDbl(ConfigurationSettings.AppSettings("Interval")) * 60 * 1000 'Convert into minutes
         Timer1.AutoReset = True
         Timer1.Start()
-        EventLog.WriteEntry("Timer Interval set to " & CStr(Timer1.Interval / 60000) & " minutes")
+        EventLog.WriteEntry("Timer Interval set to " & Timer1.Interval / 60000 & " minutes")
         'We have to declare the connection string here rather than in a config file as the path changes on the DataBase object property in the installer
         m_strStagingDBConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0; Ole DB Services=-4;Data Source=" & _
             ConfigurationSettings.AppSettings("StagingDB.DBLocation")
@@ -172,7 +172,7 @@ Public Class Monitor
             Dim l_adpPlanNet As OleDbDataAdapter
             Dim l_intFileID As Integer
             m_intNumberOfRecords = m_dsetStagingDataSet.Tables(0).Rows.Count
-            EventLog.WriteEntry("There are " & CStr(m_intNumberOfRecords) & " in the staging database ")
+            EventLog.WriteEntry("There are " & m_intNumberOfRecords & " in the staging database ")
             For Each l_drowproposal In m_dsetStagingDataSet.Tables(0).Rows
                 m_booUpdateStagingDB = False
                 ' CStr of a DBNull value throws, so a null file name or id ends the whole pass
@@ -199,12 +199,12 @@ Public Class Monitor
                             Try
                                 System.IO.File.Delete(l_strFullFileName)
                                 System.IO.File.Move(l_strUploadFileName, l_strFullFileName)
-                                EventLog.WriteEntry("The file " & l_strUploadFileName & " has been moved as the publish request date is after the file date in the document store. StagingDB record id:" & CStr(l_intFileID))
+                                EventLog.WriteEntry("The file " & l_strUploadFileName & " has been moved as the publish request date is after the file date in the document store. StagingDB record id:" & l_intFileID)
                             Catch ex As Exception
-                                EventLog.WriteEntry("Error occured moving file from " & l_strUploadFileName & " to " & l_strFullFileName & " . StagingDB record id:" & CStr(l_intFileID) & ". Error detail : " & ex.Message)
+                                EventLog.WriteEntry("Error occured moving file from " & l_strUploadFileName & " to " & l_strFullFileName & " . StagingDB record id:" & l_intFileID & ". Error detail : " & ex.Message)
                             End Try
                         Else
-                            EventLog.WriteEntry("The file " & l_strUploadFileName & " could not be found in the upload directory. StagingDB record id:" & CStr(l_intFileID))
+                            EventLog.WriteEntry("The file " & l_strUploadFileName & " could not be found in the upload directory. StagingDB record id:" & l_intFileID)
                         End If
                     Else
                         ' The copy in the store is at least as new as the request, so the record
@@ -217,9 +217,9 @@ Public Class Monitor
                     If m_booUpdateStagingDB AndAlso System.IO.File.Exists(l_strUploadFileName) Then
                         Try
                             System.IO.File.Delete(l_strUploadFileName)
-                            EventLog.WriteEntry("The file " & l_strUploadFileName & " was deleted from the upload directory. Staging DB record ID:" & CStr(l_intFileID))
+                            EventLog.WriteEntry("The file " & l_strUploadFileName & " was deleted from the upload directory. Staging DB record ID:" & l_intFileID)
                         Catch ex As Exception
-                            EventLog.WriteEntry("The file " & l_strUploadFileName & " could not be deleted. StagingDB record id:" & CStr(l_intFileID) & " Error Message" & ex.Message, EventLogEntryType.Error)
+                            EventLog.WriteEntry("The file " & l_strUploadFileName & " could not be deleted. StagingDB record id:" & l_intFileID & " Error Message" & ex.Message, EventLogEntryType.Error)
                         End Try
                     End If
 
@@ -300,7 +300,7 @@ Public Class Monitor
                         cmd.Connection.Close()
                     Catch ex As Exception
                         l_cnnStagingDatabase.Close()
-                        EventLog.WriteEntry("Updating staging database error. StagingDB record id:" & CStr(l_intFileID) & ". SQL : " & m_strSQL & vbCrLf & " Error : " & ex.Message, EventLogEntryType.Error)
+                        EventLog.WriteEntry("Updating staging database error. StagingDB record id:" & l_intFileID & ". SQL : " & m_strSQL & vbCrLf & " Error : " & ex.Message, EventLogEntryType.Error)
                     End Try
                 End If
             Next
@@ -324,7 +324,7 @@ Public Class Monitor
                 ' Whole seconds only, so a quick update reports 0.
                 l_lngEllapsedTime = DateDiff(DateInterval.Second, l_datStart, l_datFinish)
                 l_cmdPlanNet.Connection.Close()
-                EventLog.WriteEntry("Updated " & CStr(l_intNumberOfAddressesUpdated) & " address entries in " & CStr(l_lngEllapsedTime) & " seconds")
+                EventLog.WriteEntry("Updated " & l_intNumberOfAddressesUpdated & " address entries in " & l_lngEllapsedTime & " seconds")
             End Using
 
 
