@@ -168,7 +168,7 @@ Public Class Monitor
             m_adpStagingDatabase.Fill(m_dsetStagingDataSet)
             'Null field means publish not actioned
             Dim l_strFileName, l_strStagingFile, l_strStatus, l_strFullFileName, l_strUploadFileName As String
-            Dim l_strCurrentStatus, l_strNewStatus, l_strStagingDBControlFieldDefaultValue As String
+            Dim l_strCurrentStatus, l_strNewStatus, l_strTargetStatus As String
             Dim l_adpPlanNet As OleDbDataAdapter
             Dim l_intFileID As Integer
             m_intNumberOfRecords = m_dsetStagingDataSet.Tables(0).Rows.Count
@@ -270,16 +270,16 @@ Public Class Monitor
 
                 If m_booUpdateStagingDB Then
                     l_strNewStatus = "Last Checked: " & FormatDateTime(Now)
-                    l_strStagingDBControlFieldDefaultValue = "LastChecked"
+                    l_strTargetStatus = "LastChecked"
                 Else
                     ' When the record could not be confirmed, its status is set back to the
                     ' configured default value.
                     l_strNewStatus = m_strStagingDBControlFieldDefaultValue
-                    l_strStagingDBControlFieldDefaultValue = m_strStagingDBControlFieldDefaultValue
+                    l_strTargetStatus = m_strStagingDBControlFieldDefaultValue
                 End If
 
                 'Form the appropriate SQL string (depends on wether the staging DB status is critera ddefault, or last checked date)
-                If l_strCurrentStatus = l_strStagingDBControlFieldDefaultValue Then
+                If l_strCurrentStatus = l_strTargetStatus Then
                 Else
                     ' This update runs only when the status differs from the target value. The
                     ' new status goes in as a parameter, so the configured default is a plain value.
